@@ -250,7 +250,8 @@ Public Class MyCommands
                     Dim bmL = gfxView.GetSnapshot(oRect)
                     If keepLR Then bmL.Save(filename & "-L.png")
 
-                    gfxView.SetView(gfxView.Position + fShiftVector, gfxView.Target + (fShiftVector * eyeplane), gfxView.UpVector, gfxView.FieldWidth, gfxView.FieldHeight)
+                    ' The view now stands at the left eye, so twice the shift reaches the right one.
+                    gfxView.SetView(gfxView.Position + fShiftVector * 2, gfxView.Target + (fShiftVector * eyeplane * 2), gfxView.UpVector, gfxView.FieldWidth, gfxView.FieldHeight)
                     Dim bmR = gfxView.GetSnapshot(oRect)
                     If keepLR Then bmR.Save(filename & "-R.png")
 

@@ -93,8 +93,9 @@ Public Class AnaglyphTests
         Dim left As List(Of Integer) = Nothing, right As List(Of Integer) = Nothing
         Picture("L", left).Dispose()
         Picture("R", right).Dispose()
-        Assert.True(left.Single() > 30)
-        Assert.True(right.Single() <= 30)
+        ' The line stands as far right of the centre (x = 30) for the left eye as left of it for the right.
+        Assert.True(left.Single() > 31)
+        Assert.InRange(left.Single() + right.Single(), 59, 61)
     End Sub
 
     <Fact>
