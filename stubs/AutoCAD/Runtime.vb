@@ -31,13 +31,13 @@ Namespace Autodesk.AutoCAD.ApplicationServices
         Public ReadOnly Database As DatabaseServices.Database
         Public ReadOnly GraphicsManager As GraphicsSystem.Manager
 
-        ''' <summary>Opens a drawing: a text file with a VIEW line and LINE lines.</summary>
+        ''' <summary>Opens a drawing: a text file with a VIEW line and LINE lines; other lines are notes.</summary>
         Friend Sub New(drawing As String)
             Dim view As New DatabaseServices.ViewTableRecord
             Database = New DatabaseServices.Database
             For Each line As String In IO.File.ReadAllLines(drawing)
                 Dim f As String() = line.Split(New Char() {" "c, ControlChars.Tab}, StringSplitOptions.RemoveEmptyEntries)
-                Dim n As Double() = Array.ConvertAll(f.Skip(1).ToArray(), Function(s) Double.Parse(s, Globalization.CultureInfo.InvariantCulture))
+                Dim n As Double() = Array.ConvertAll(f.Skip(1).ToArray(), Function(s) Val(s))
                 Select Case f.FirstOrDefault()
                     Case "VIEW"
                         view.Target = New Geometry.Point3d(n(0), n(1), n(2))
