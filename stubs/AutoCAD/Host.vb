@@ -1,5 +1,6 @@
 ' Stand-in for the CAD host: its start. "AutoCAD.exe <add-in dll> <drawing>" opens the drawing,
-' loads the add-in and runs the commands read from standard input, one a line.
+' loads the add-in and runs the commands read from standard input, one a line. With no drawing
+' it only loads the add-in.
 Imports System.Reflection
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.ApplicationServices.Core
@@ -9,14 +10,16 @@ Imports Autodesk.AutoCAD.Runtime
 Public Module Host
 
     Public Sub Main(args As String())
-        Dim drawing As String = IO.Path.GetFullPath(args(1))
         Application.Variables.Clear()
-        Application.Variables("DWGPREFIX") = IO.Path.GetDirectoryName(drawing) & IO.Path.DirectorySeparatorChar
-        Application.Variables("DWGNAME") = IO.Path.GetFileName(drawing)
-        Application.Variables("CVPORT") = 2
-        Application.Variables("PERSPECTIVE") = 0
-        Application.DocumentManager.MdiActiveDocument = New Document(drawing)
-        Dim ed As Editor = Application.DocumentManager.MdiActiveDocument.Editor
+        Application.DocumentManager.MdiActiveDocument = Nothing
+        If args.Length > 1 Then
+            Dim drawing As String = IO.Path.GetFullPath(args(1))
+            Application.Variables("DWGPREFIX") = IO.Path.GetDirectoryName(drawing) & IO.Path.DirectorySeparatorChar
+            Application.Variables("DWGNAME") = IO.Path.GetFileName(drawing)
+            Application.Variables("CVPORT") = 2
+            Application.Variables("PERSPECTIVE") = 0
+            Application.DocumentManager.MdiActiveDocument = New Document(drawing)
+        End If
 
         Dim commands As New Dictionary(Of String, MethodInfo)(StringComparer.OrdinalIgnoreCase)
         For Each t As Type In Assembly.LoadFrom(args(0)).GetExportedTypes()
@@ -30,6 +33,8 @@ Public Module Host
                 commands(cm.LocalizedName) = m
             Next
         Next
+        If Application.DocumentManager.MdiActiveDocument Is Nothing Then Return
+        Dim ed As Editor = Application.DocumentManager.MdiActiveDocument.Editor
 
         ' One instance of each command class serves all the commands of the document.
         Dim instances As New Dictionary(Of Type, Object)
