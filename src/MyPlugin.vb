@@ -13,10 +13,11 @@ Public Class MyPlugin
     Implements Autodesk.AutoCAD.Runtime.IExtensionApplication
 
     ''' <summary>
-    ''' Needs an open document at load time, because the banner goes to its editor.
+    ''' The banner goes to the open document's editor; with no document open, there is none.
     ''' </summary>
     Public Sub Initialize() Implements Autodesk.AutoCAD.Runtime.IExtensionApplication.Initialize
         ' pri spusteni
+        If Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument Is Nothing Then Return
         Dim ed As Editor = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.Editor
 
         ed.WriteMessage(vbNewLine & "ANAGLYPH command loaded. (C)2012, CAD Studio - www.ralderio.example")

@@ -57,6 +57,8 @@ Public Class AnaglyphTests
         Dim output As String = Run("NOSUCH")
         Assert.Contains("ANAGLYPH command loaded.", output)
         Assert.Contains("Unknown command ""NOSUCH"".", output)
+        ' With no drawing open, the add-in still loads.
+        Host.Main({GetType(MyCommands).Assembly.Location})
     End Sub
 
     <Fact>
