@@ -266,7 +266,10 @@ Public Class MyCommands
                         ImageTools.ImageTools.Gamma(imgA, 0.8, 0.8, 0.8)    ' gamma = 1 bez efektu
                         ' ulozeni obrazu
                         imgA.Save(filename & "-ANA.png", Imaging.ImageFormat.Png)
+                        imgA.Dispose()
                     End If
+                    bmL.Dispose()
+                    bmR.Dispose()
 
                     ' Removes the model contents and the view from the device before the Using
                     ' blocks dispose them.
