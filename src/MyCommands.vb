@@ -184,7 +184,7 @@ Public Class MyCommands
 
         Using gfxView As New View
             Dim fPositionVector As Vector3d
-            Dim fViewVector As Vector3d
+            Dim fSideVector As Vector3d
             Dim fShiftVector As Vector3d
             Dim oPlane As Plane
             Dim fTargetVector As Vector3d
@@ -204,10 +204,10 @@ Public Class MyCommands
             ' The plane's normal is perpendicular to both the viewing direction and the up
             ' vector, so it points sideways across the screen.
             oPlane = New Plane(gfxView.Position, fTargetVector - fPositionVector, gfxView.UpVector)
-            fViewVector = oPlane.Normal
+            fSideVector = oPlane.Normal
             ' Half of the eye distance, so the two cameras lie one full eye distance apart
             ' around the original position.
-            fShiftVector = fViewVector.MultiplyBy(eyedist / 2)
+            fShiftVector = fSideVector.MultiplyBy(eyedist / 2)
 
             gfxDevice = gfxMgr.CreateAutoCADOffScreenDevice
             Using gfxDevice
