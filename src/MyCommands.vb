@@ -82,7 +82,7 @@ Public Class MyCommands
 
         ' Default eye separation is a tenth of the view direction length; a length of 500
         ' gives 50.
-        If eyedist = -99 Then eyedist = ((vt.ViewDirection).Length) / 10
+        If eyedist = -99 Then eyedist = vt.ViewDirection.Length / 10
 
         ' PromptDistanceOptions - nastaveni parametru
         Dim edo As Autodesk.AutoCAD.EditorInput.PromptDistanceOptions
@@ -217,7 +217,7 @@ Public Class MyCommands
                 width = specWidth
                 ' Keeps the viewport's proportions: a view 30 wide and 20 high at 1200 pixels
                 ' gives 800 pixels.
-                height = Math.Round(specWidth * (vsd.Height * 1 / vsd.Width))
+                height = Math.Round(specWidth * (vsd.Height / vsd.Width))
                 gfxDevice.OnSize(New System.Drawing.Size(width, height))
                 gfxDevice.DeviceRenderType = RendererType.Default
                 gfxDevice.BackgroundColor = Color.White
